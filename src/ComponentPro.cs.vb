@@ -113,10 +113,10 @@ Public Class UploadPro
     Protected Function setFileName(ByVal newFilename As String)
         If Not IsMultiple() Then
             If InStr(newFilename, "/") > 0 Then
-                newFilename = Microsoft.VisualBasic.Right(newFilename, Len(newFilename) - (InStrRev(newFilename, "/") - 1))
+                newFilename = Microsoft.VisualBasic.Right(newFilename, Len(newFilename) - InStrRev(newFilename, "/"))
             End If
             If InStr(newFilename, "\") > 0 Then
-                newFilename = Microsoft.VisualBasic.Right(newFilename, Len(newFilename) - (InStrRev(newFilename, "\") - 1))
+                newFilename = Microsoft.VisualBasic.Right(newFilename, Len(newFilename) - InStrRev(newFilename, "\"))
             End If
             If Len(Microsoft.VisualBasic.Right(newFilename, InStrRev(newFilename, "."))) > 0 Then
                 strFilename = Microsoft.VisualBasic.Left(newFilename, InStrRev(newFilename, ".") - 1) & "." & Microsoft.VisualBasic.Right(strFilename, Len(strFilename) - InStrRev(strFilename, "."))
@@ -137,12 +137,12 @@ Public Class UploadPro
         If Path = "" Then
             Path = "c:\Uploadpro\"
         End If
-        If InStr(Path, "/") = 0 Then
+        If InStr(Path, "/") = 0 Or Path.StartsWith(objContext.Request.PhysicalApplicationPath) Then
         Else
             Path = objContext.Server.MapPath(Path)
         End If
-        If Microsoft.VisualBasic.Right(Path, 1) <> "\" Then
-            Path = Path & "\"
+        If Microsoft.VisualBasic.Right(Path, 1) <> System.IO.Path.DirectorySeparatorChar Then
+            Path = Path & System.IO.Path.DirectorySeparatorChar
         End If
     End Function
     Protected ReadOnly Property getOverwriteFiles() As Boolean

@@ -38,6 +38,39 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub ResizesAndRotatesImagesButNotGif()
+        Dim strFolder As String = objHost.Uploads("images")
+        Dim objLines = objHost.Post("Action=Save|Path=/uploads/images|NewImageWidth=20|NewImageHeight=10", ("red.png", ExampleHost.Picture(40, 20, Imaging.ImageFormat.Png)))
+        Using objImage As Image = Image.FromFile(Path.Combine(strFolder, "red.png"))
+            Assert.Equal({20, 10}, {objImage.Width, objImage.Height})
+            Assert.Equal(Imaging.ImageFormat.Png, objImage.RawFormat)
+        End Using
+        Assert.Equal(CStr(New FileInfo(Path.Combine(strFolder, "red.png")).Length), objLines("NewSize"))
+        objHost.Post("Action=Save|Path=/uploads/images|RotateFlip=7", ("red.jpg", ExampleHost.Picture(40, 20, Imaging.ImageFormat.Jpeg)))
+        Using objImage As Image = Image.FromFile(Path.Combine(strFolder, "red.jpg"))
+            Assert.Equal({20, 40}, {objImage.Width, objImage.Height})
+        End Using
+        Dim objGif As Byte() = ExampleHost.Picture(40, 20, Imaging.ImageFormat.Gif)
+        Assert.Equal("True", objHost.Post("Action=Save|Path=/uploads/images|NewImageWidth=20", ("red.gif", objGif))("Result"))
+        Assert.Equal(objGif, File.ReadAllBytes(Path.Combine(strFolder, "red.gif")))
+    End Sub
+
+    <Fact>
+    Public Sub SavesSeveralFilesUnderTheirNames()
+        Dim strFolder As String = objHost.Uploads("several")
+        Dim objLines = objHost.Post("Action=Save|Path=/uploads/several", ("one.txt", objText), ("two.txt", {65}), ("red.jpg", ExampleHost.Picture(40, 20, Imaging.ImageFormat.Jpeg)))
+        Assert.Equal({"True", "3"}, {objLines("Result"), objLines("Count")})
+        Assert.Equal({"one.txt", "red.jpg", "two.txt"}, Directory.GetFiles(strFolder).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub DropsFolderFromNewFilename()
+        Dim strFolder As String = objHost.Uploads("sub")
+        Assert.Equal("small.png", objHost.Post("Action=Save|Path=/uploads/sub|Filename=sub/small.png", ("red.png", ExampleHost.Picture(4, 2, Imaging.ImageFormat.Png)))("Filename"))
+        Assert.True(File.Exists(Path.Combine(strFolder, "small.png")))
+    End Sub
+
+    <Fact>
     Public Sub ReportsPostWithoutFiles()
         Dim objLines = objHost.Post("Action=Save|Path=/uploads/none")
         Assert.Equal({"No Files Present", "0"}, {objLines("ErrorMessage"), objLines("Count")})
