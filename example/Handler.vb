@@ -44,7 +44,7 @@ Public Class Handler
         Next
     End Sub
 
-    ' Writes "Name: value", or the message of what reading the value threw.
+    ' Writes "Name: value" on one line, or the message of what reading the value threw.
     Private Sub WriteLine(ByVal context As HttpContext, ByVal strName As String, ByVal objValue As Func(Of Object))
         Dim strValue As String
         Try
@@ -52,6 +52,6 @@ Public Class Handler
         Catch ex As Exception
             strValue = ex.Message
         End Try
-        context.Response.Write(strName & ": " & strValue & vbLf)
+        context.Response.Write(strName & ": " & Replace(Replace(strValue, vbCr, ""), vbLf, " ") & vbLf)
     End Sub
 End Class
