@@ -2,13 +2,7 @@
 Public Class Handler
     Implements IHttpHandler
 
-    Private Const strPage As String = "<html><body><form method=""post"" enctype=""multipart/form-data"">" &
-        "<input type=""file"" name=""File1""><br><input type=""file"" name=""File2""><br>" &
-        "Path <input name=""Path""><br>Filename <input name=""Filename""><br>OverwriteFiles <input name=""OverwriteFiles""><br>" &
-        "NewImageWidth <input name=""NewImageWidth""><br>NewImageHeight <input name=""NewImageHeight""><br>RotateFlip <input name=""RotateFlip""><br>" &
-        "Connection <input name=""Connection""><br>SQL <input name=""SQL""><br>" &
-        "<input type=""submit"" name=""Action"" value=""Save""> <input type=""submit"" name=""Action"" value=""SaveToDatabase""> " &
-        "<input type=""submit"" name=""Action"" value=""Filestream""></form></body></html>"
+    Private Shared ReadOnly strProperties As String() = {"Path", "Filename", "OverwriteFiles", "NewImageWidth", "NewImageHeight", "RotateFlip"}
 
     Public ReadOnly Property IsReusable() As Boolean Implements IHttpHandler.IsReusable
         Get
@@ -20,12 +14,20 @@ Public Class Handler
         Dim objForm As System.Collections.Specialized.NameValueCollection = context.Request.Form
         If context.Request.HttpMethod <> "POST" Then
             context.Response.ContentType = "text/html"
-            context.Response.Write(strPage)
+            context.Response.Write("<html><body><form method=""post"" enctype=""multipart/form-data"">" &
+                "<input type=""file"" name=""File1""><br><input type=""file"" name=""File2""><br>")
+            For Each strName As String In strProperties.Concat({"Connection", "SQL"})
+                context.Response.Write(strName & " <input name=""" & strName & """><br>")
+            Next
+            For Each strName As String In {"Save", "SaveToDatabase", "Filestream"}
+                context.Response.Write("<input type=""submit"" name=""Action"" value=""" & strName & """> ")
+            Next
+            context.Response.Write("</form></body></html>")
             Exit Sub
         End If
         context.Response.ContentType = "text/plain"
         Dim objUpload As New ComponentPro.UploadPro()
-        For Each strName As String In {"Path", "Filename", "OverwriteFiles", "NewImageWidth", "NewImageHeight", "RotateFlip"}
+        For Each strName As String In strProperties
             If objForm(strName) <> "" Then CallByName(objUpload, strName, CallType.Set, objForm(strName))
         Next
         Dim strNames As New List(Of String) From {"Count", "ErrorMessage", "Filename", "MimeType", "Size", "IsImage", "ImageWidth", "ImageHeight"}

@@ -33,8 +33,9 @@ Namespace System.Data.OleDb
         Inherits Collections.Generic.List(Of OleDbParameter)
 
         Public Overloads Function Add(ByVal parameterName As String, ByVal oleDbType As OleDbType) As OleDbParameter
-            Add(New OleDbParameter With {.ParameterName = parameterName})
-            Return Item(Count - 1)
+            Dim objParameter As New OleDbParameter With {.ParameterName = parameterName}
+            Add(objParameter)
+            Return objParameter
         End Function
     End Class
 
