@@ -5,19 +5,19 @@ Imports System.io
 
 
 Public Class UploadPro
-    Private Shared strErrorMessage As String
-    Private Shared strFilename As String
-    Private Shared strPath As String
-    Private Shared blnOverwrite As Boolean
-    Private Shared strMimeType As String
-    Private Shared intWidth As Integer
-    Private Shared intHeight As Integer
-    Private Shared intSize As Integer
-    Private Shared intRotate As RotateFlipType
-    Private Shared objFormat As System.Drawing.Imaging.ImageFormat
-    Private Shared intCount As Integer
+    Private strErrorMessage As String
+    Private strFilename As String
+    Private strPath As String
+    Private blnOverwrite As Boolean
+    Private strMimeType As String
+    Private intWidth As Integer
+    Private intHeight As Integer
+    Private intSize As Integer
+    Private intRotate As RotateFlipType
+    Private objFormat As System.Drawing.Imaging.ImageFormat
+    Private intCount As Integer
     Private Const intKey As Long = 178925824971L
-    Protected Shared WriteOnly Property setcount() As Object
+    Protected WriteOnly Property setcount() As Object
         Set(ByVal Value As Object)
             intCount = Value
         End Set
@@ -27,7 +27,7 @@ Public Class UploadPro
             Return intCount
         End Get
     End Property
-    Protected Shared WriteOnly Property setErrorMessage() As Object
+    Protected WriteOnly Property setErrorMessage() As Object
         Set(ByVal Value As Object)
             strErrorMessage = Value
         End Set
@@ -37,7 +37,7 @@ Public Class UploadPro
             Return strErrorMessage
         End Get
     End Property
-    Protected Shared Property ImageFormat() As System.Drawing.Imaging.ImageFormat
+    Protected Property ImageFormat() As System.Drawing.Imaging.ImageFormat
         Get
             Return objFormat
         End Get
@@ -59,7 +59,9 @@ Public Class UploadPro
                 If IsImage(objContext.Request.Files(0)) Then
                     objStream = objContext.Request.Files(0).InputStream
                     Me.setImageHeight = System.Drawing.Image.FromStream(objStream).Height.ToString()
+                    objStream.Seek(0, 0)
                     Me.setImageWidth = System.Drawing.Image.FromStream(objStream).Width.ToString()
+                    objStream.Seek(0, 0)
                     ImageFormat = System.Drawing.Image.FromStream(objStream).RawFormat
                     objStream.Seek(0, 0)
                 Else
@@ -342,7 +344,9 @@ Public Class UploadPro
                     Me.setMimeType = objContext.Request.Files(i).ContentType.ToString()
                     If Me.IsImage(objContext.Request.Files(i)) Then
                         Me.setImageHeight = System.Drawing.Image.FromStream(objContext.Request.Files(i).InputStream).Height
+                        objContext.Request.Files(i).InputStream.Seek(0, 0)
                         Me.setImageWidth = System.Drawing.Image.FromStream(objContext.Request.Files(i).InputStream).Width
+                        objContext.Request.Files(i).InputStream.Seek(0, 0)
                         Me.RotateFlip = 0
                         ImageFormat = System.Drawing.Image.FromStream(objContext.Request.Files(i).InputStream).RawFormat
                     End If
@@ -382,7 +386,9 @@ Public Class UploadPro
                         End If
                         NewImageHeight = objImageData.Height
                         NewImageWidth = objImageData.Width
-                        If saveImage(objImageData) Then
+                        Dim blnSaved As Boolean = saveImage(objImageData)
+                        objImageData.Dispose()
+                        If blnSaved Then
                             Return True
                         Else
                             Me.setErrorMessage = "saveimage(imagedata)"
@@ -433,7 +439,9 @@ Public Class UploadPro
         imageData.RotateFlip(dir)
     End Sub
     Private Sub execResize(ByRef imageData As System.Drawing.Image, ByVal height As String, ByVal Width As String)
-        imageData = New Bitmap(imageData, CInt(Width), CInt(height))
+        Dim objOriginal As System.Drawing.Image = imageData
+        imageData = New Bitmap(objOriginal, CInt(Width), CInt(height))
+        objOriginal.Dispose()
     End Sub
 
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -465,6 +473,7 @@ Public Class UploadPro
                 NewImageWidth = ImageData.Width
                 objImageStream = New MemoryStream
                 ImageData.Save(objImageStream, Me.ImageFormat)
+                ImageData.Dispose()
                 Dim ArrayImage(CInt(objImageStream.Length() - 1)) As Byte
                 objImageStream.Position = 0
                 objImageStream.Read(ArrayImage, 0, CInt(objImageStream.Length))
@@ -472,8 +481,12 @@ Public Class UploadPro
             Else
                 objCommand.Parameters.Add("@ImageBlob", System.Data.OleDb.OleDbType.VarBinary).Value = getFilestream(objStream)
             End If
-            objAccess.Open()
-            objCommand.ExecuteNonQuery()
+            Using objAccess
+                Using objCommand
+                    objAccess.Open()
+                    objCommand.ExecuteNonQuery()
+                End Using
+            End Using
             Return True
         Catch ex As Exception
             setErrorMessage = ex.Message.ToString()
@@ -483,11 +496,13 @@ Public Class UploadPro
     Private Function getFilestream(ByRef file As System.Web.HttpPostedFile) As Byte()
         Try
             Dim ContentBuffer(CInt(file.InputStream.Length) - 1) As Byte
+            file.InputStream.Seek(0, 0)
             file.InputStream.Read(ContentBuffer, 0, CInt(file.InputStream.Length))
             file.InputStream.Close()
             Return ContentBuffer
         Catch ex As Exception
             setErrorMessage = ex.Message.ToString()
+            Throw
         End Try
     End Function
     Public Function Filestream() As Byte()

@@ -54,6 +54,9 @@ Public Class UploadTests
         Dim objLines = objHost.Post("Action=Save|Path=/uploads/several", ("one.txt", objText), ("two.txt", {65}), ("red.jpg", ExampleHost.Picture(Imaging.ImageFormat.Jpeg)))
         Assert.Equal({"True", "3"}, {objLines("Result"), objLines("Count")})
         Assert.Equal({"one.txt", "red.jpg", "two.txt"}, Directory.GetFiles(strFolder).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
+        objHost.Post("Action=Filestream|OverwriteFiles=true", ("notes.txt", objText))
+        Assert.Equal("False", objHost.Post("Action=Save|Path=/uploads/several", ("one.txt", {65}), ("two.txt", {65}))("Result"))
+        Assert.Equal(objText, File.ReadAllBytes(strFolder & "/one.txt"))
     End Sub
 
     <Fact>
@@ -68,6 +71,8 @@ Public Class UploadTests
             Dim objLines = objHost.Post(strFields.Replace("Images", "Missing"), ("notes.txt", objText))
             Assert.Equal("False", objLines("Result"))
             Assert.Contains("no such table: Missing", objLines("ErrorMessage"))
+            Dim objFind As Process = Process.Start(New ProcessStartInfo("find", "/proc -maxdepth 3 -path */fd/* -lname " & strFile) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Assert.Equal({"/proc/" & Process.GetCurrentProcess().Id & "/"}, objFind.StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Remove(s.IndexOf("/fd/") + 1)).Distinct())
             Dim objReader As SqliteDataReader = New SqliteCommand("SELECT Data FROM Images", objDatabase).ExecuteReader()
             objReader.Read()
             Using objImage As Image = Image.FromStream(New MemoryStream(CType(objReader(0), Byte())))

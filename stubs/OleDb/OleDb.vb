@@ -2,6 +2,7 @@
 ' work on to SQLite through Mono.Data.Sqlite, which opens the file that Data Source names and ignores Provider.
 Namespace System.Data.OleDb
     Public Class OleDbConnection
+        Implements IDisposable
         Friend ReadOnly Connection As Mono.Data.Sqlite.SqliteConnection
 
         Public Sub New(ByVal connectionString As String)
@@ -11,9 +12,14 @@ Namespace System.Data.OleDb
         Public Sub Open()
             Connection.Open()
         End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Connection.Dispose()
+        End Sub
     End Class
 
     Public Class OleDbCommand
+        Implements IDisposable
         Public ReadOnly Parameters As New OleDbParameterCollection()
         Private ReadOnly objCommand As Mono.Data.Sqlite.SqliteCommand
 
@@ -27,6 +33,10 @@ Namespace System.Data.OleDb
             Next
             Return objCommand.ExecuteNonQuery()
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            objCommand.Dispose()
+        End Sub
     End Class
 
     Public Class OleDbParameterCollection
