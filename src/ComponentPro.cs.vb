@@ -258,7 +258,7 @@ Public Class UploadPro
                 If CInt(Trim(Value)) > 0 And CInt(Trim(Value)) < 16 Then
                     newRotateFlip = CInt(Trim(Value))
                 Else
-                    intRotate = 0
+                    intRotate = RotateFlipType.RotateNoneFlipNone
                 End If
             End If
         End Set
@@ -272,37 +272,37 @@ Public Class UploadPro
         Set(ByVal Value As RotateFlipType)
             Select Case Value
                 Case 1
-                    intRotate = 2
+                    intRotate = RotateFlipType.Rotate180FlipNone
                 Case 2
-                    intRotate = 6
+                    intRotate = RotateFlipType.Rotate180FlipX
                 Case 3
-                    intRotate = 0
+                    intRotate = RotateFlipType.Rotate180FlipXY
                 Case 4
-                    intRotate = 4
+                    intRotate = RotateFlipType.Rotate180FlipY
                 Case 5
-                    intRotate = 3
+                    intRotate = RotateFlipType.Rotate270FlipNone
                 Case 6
-                    intRotate = 7
+                    intRotate = RotateFlipType.Rotate270FlipX
                 Case 7
-                    intRotate = 1
+                    intRotate = RotateFlipType.Rotate270FlipXY
                 Case 8
-                    intRotate = 5
+                    intRotate = RotateFlipType.Rotate270FlipY
                 Case 9
-                    intRotate = 5
+                    intRotate = RotateFlipType.Rotate90FlipX
                 Case 10
-                    intRotate = 3
+                    intRotate = RotateFlipType.Rotate90FlipXY
                 Case 11
-                    intRotate = 7
+                    intRotate = RotateFlipType.Rotate90FlipY
                 Case 12
-                    intRotate = 0
+                    intRotate = RotateFlipType.RotateNoneFlipNone
                 Case 13
-                    intRotate = 4
+                    intRotate = RotateFlipType.RotateNoneFlipX
                 Case 14
-                    intRotate = 2
+                    intRotate = RotateFlipType.RotateNoneFlipXY
                 Case 15
-                    intRotate = 6
+                    intRotate = RotateFlipType.RotateNoneFlipY
                 Case Else
-                    intRotate = 0
+                    intRotate = RotateFlipType.RotateNoneFlipNone
             End Select
         End Set
     End Property
