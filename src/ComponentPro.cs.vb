@@ -83,10 +83,9 @@ Public Class UploadPro
 
     Public ReadOnly Property NewSize() As Integer
         Get
-            Dim blnTrue As Boolean = True
             Dim objFileInfo As FileInfo
             If Not IsMultiple() Then
-                If File.Exists(Path & Filename) = blnTrue Then
+                If File.Exists(Path & Filename) Then
                     'an object of FileInfo Class
                     objFileInfo = New FileInfo(Path & Filename)
                     Return CInt(objFileInfo.Length)
@@ -131,8 +130,7 @@ Public Class UploadPro
 
     End Function
     Protected Function fileExists() As Boolean
-        Dim blnTrue As Boolean = True
-        If File.Exists(Path & Filename) = blnTrue Then Return True
+        If File.Exists(Path & Filename) Then Return True
     End Function
     Protected Function setPath()
         Dim objContext As System.Web.HttpContext = System.Web.HttpContext.Current
@@ -365,11 +363,10 @@ Public Class UploadPro
 
     Private Function SaveSingle(ByVal File As System.Web.HttpPostedFile) As Boolean
         Try
-            Dim blnTrue As Boolean = True
             setErrorMessage = ""
             Me.setPath()
             If validPath() Then
-                If Not getOverwriteFiles And fileExists() = blnTrue Then
+                If Not getOverwriteFiles And fileExists() Then
                     setErrorMessage = "File exists and overwrite is set to false - " & Path & Filename
                     Return False
                 Else
