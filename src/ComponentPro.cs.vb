@@ -59,11 +59,11 @@ Public Class UploadPro
                 If IsImage(objContext.Request.Files(0)) Then
                     objStream = objContext.Request.Files(0).InputStream
                     Me.setImageHeight = System.Drawing.Image.FromStream(objStream).Height.ToString()
-                    objStream.Seek(0, 0)
+                    objStream.Seek(0, SeekOrigin.Begin)
                     Me.setImageWidth = System.Drawing.Image.FromStream(objStream).Width.ToString()
-                    objStream.Seek(0, 0)
+                    objStream.Seek(0, SeekOrigin.Begin)
                     ImageFormat = System.Drawing.Image.FromStream(objStream).RawFormat
-                    objStream.Seek(0, 0)
+                    objStream.Seek(0, SeekOrigin.Begin)
                 Else
                     setImageHeight() = 0
                     setImageWidth() = 0
@@ -342,9 +342,9 @@ Public Class UploadPro
                     Me.setMimeType = objContext.Request.Files(i).ContentType.ToString()
                     If Me.IsImage(objContext.Request.Files(i)) Then
                         Me.setImageHeight = System.Drawing.Image.FromStream(objContext.Request.Files(i).InputStream).Height
-                        objContext.Request.Files(i).InputStream.Seek(0, 0)
+                        objContext.Request.Files(i).InputStream.Seek(0, SeekOrigin.Begin)
                         Me.setImageWidth = System.Drawing.Image.FromStream(objContext.Request.Files(i).InputStream).Width
-                        objContext.Request.Files(i).InputStream.Seek(0, 0)
+                        objContext.Request.Files(i).InputStream.Seek(0, SeekOrigin.Begin)
                         Me.RotateFlip = 0
                         ImageFormat = System.Drawing.Image.FromStream(objContext.Request.Files(i).InputStream).RawFormat
                     End If
@@ -493,7 +493,7 @@ Public Class UploadPro
     Private Function getFilestream(ByRef file As System.Web.HttpPostedFile) As Byte()
         Try
             Dim ContentBuffer(CInt(file.InputStream.Length) - 1) As Byte
-            file.InputStream.Seek(0, 0)
+            file.InputStream.Seek(0, SeekOrigin.Begin)
             file.InputStream.Read(ContentBuffer, 0, CInt(file.InputStream.Length))
             file.InputStream.Close()
             Return ContentBuffer
