@@ -454,12 +454,12 @@ Public Class UploadPro
             Dim objAccess As System.Data.OleDb.OleDbConnection
             Dim objCommand As System.Data.OleDb.OleDbCommand
             Dim objImageStream As MemoryStream
-            Dim objStream As HttpPostedFile
-            objStream = CType(objContext.Request.Files(0), HttpPostedFile)
+            Dim objFile As HttpPostedFile
+            objFile = objContext.Request.Files(0)
             objAccess = New System.Data.OleDb.OleDbConnection(strConnection)
             objCommand = New System.Data.OleDb.OleDbCommand(strSQL, objAccess)
-            If IsImage(objStream) Then
-                Dim ImageData As System.Drawing.Image = System.Drawing.Image.FromStream(CType(objStream, HttpPostedFile).InputStream)
+            If IsImage(objFile) Then
+                Dim ImageData As System.Drawing.Image = System.Drawing.Image.FromStream(objFile.InputStream)
                 If ImageHeight <> ImageData.Height Or ImageWidth <> ImageData.Width Then
                     execResize(ImageData, CStr(ImageHeight), CStr(ImageWidth))
                 End If
@@ -476,7 +476,7 @@ Public Class UploadPro
                 objImageStream.Read(ArrayImage, 0, CInt(objImageStream.Length))
                 objCommand.Parameters.Add("@ImageBlob", System.Data.OleDb.OleDbType.VarBinary).Value = ArrayImage
             Else
-                objCommand.Parameters.Add("@ImageBlob", System.Data.OleDb.OleDbType.VarBinary).Value = getFilestream(objStream)
+                objCommand.Parameters.Add("@ImageBlob", System.Data.OleDb.OleDbType.VarBinary).Value = getFilestream(objFile)
             End If
             Using objAccess
                 Using objCommand
